@@ -386,10 +386,6 @@ Public Class Form1
                         SqlHelper.ExecuteScalar(Me.sConn, CommandType.StoredProcedure, "InsertPurchaseDetailNew", oParams2)
                     Next
                 Next
-                ' dtDate is a ByVal copy, so this advance only shifts the later stores of this
-                ' call. With Jan 14 passed in, store 1 is recorded on Jan 14 and store 5 on Jan
-                ' 18, and the caller's date stays the same.
-                dtDate = dtDate.AddDays(1)
 
             Next
         Catch ex As Exception
@@ -428,6 +424,25 @@ Public Class Form1
         Next
 
 
+    End Sub
+    ''' <summary>
+    ''' Processes the mining model again through DSO from the current purchase history, so that the
+    ''' predictions that follow use it. sDate is the date of the run.
+    ''' </summary>
+    Private Sub ProcessMiningModel(ByVal sDate As String)
+        Dim dsoServer As New DSO.Server
+        Dim dsoDB As DSO.MDStore
+        Dim dsoDMM As DSO.MiningModel
+        Try
+            dsoServer.Connect(sAS)
+            dsoDB = dsoServer.MDStores(sASDB)
+            dsoDMM = dsoDB.MiningModels(sModel)
+            dsoDMM.Process(ProcessTypes.processFull)
+        Catch ex As Exception
+            MessageBox.Show(ex.Message)
+        Finally
+            dsoServer.CloseServer()
+        End Try
     End Sub
     ''' <summary>
     ''' Predicts delivery interval and quantity for each vendor and store. It inserts the schedules
