@@ -88,7 +88,7 @@ Module AnalysisServices
             oCmd.CommandTimeout = 0
             Using dr As MySqlDataReader = oCmd.ExecuteReader()
                 While dr.Read()
-                    Dim dSums() As Double = {dr.GetDouble(3), dr.GetDouble(4), dr.GetDouble(5)}
+                    Dim dSums() As Double = {Convert.ToDouble(dr(3)), Convert.ToDouble(dr(4)), Convert.ToDouble(dr(5))}
                     oCases(dr.GetString(0) & "|" & dr.GetValue(1).ToString() & "|" & dr.GetString(2)) = {dSums(0) / dSums(2), dSums(1) / dSums(2)}
                     For i As Integer = 0 To 2
                         dTotals(i) += dSums(i)
