@@ -1,6 +1,3 @@
-Imports System.Reflection
-Imports MySqlConnector
-
 ''' <summary>
 ''' Runs the jobs of Form1 by clicking its buttons, against the stand-ins, and checks what they leave
 ''' in the SavingsMart database.
@@ -94,6 +91,16 @@ Public Class FormTests
     Private Function Schedule(ByVal iStoreID As Integer, ByVal iVendorID As Integer) As Object
         Return Scalar("SELECT CONCAT(DaysBetweenShipments, ' ', Quantity) FROM ShipmentSchedule WHERE StoreID = ? AND VendorID = ?", iStoreID, iVendorID)
     End Function
+
+    <Fact>
+    Public Sub FormOpensWithProcessingYear2002AndItsThreeButtons()
+        Using form As New Form1
+            form.Show()
+            Assert.Equal("Load Sample Data - Chapter 6", form.Text)
+            Assert.Equal("2002", form.Controls("cboYear").Text)
+            Assert.Equal({"Generate Purchases", "Apply Shipment Schedules", "Simulate Closed Loop Process"}, {"cmdGenerate", "cmdApply", "cmdSimulate"}.Select(Function(sButton) form.Controls(sButton).Text))
+        End Using
+    End Sub
 
     <Fact>
     Public Sub GeneratePurchasesRecords181DaysForEachStore()

@@ -1,5 +1,3 @@
-Imports System.Data.SqlClient
-
 Namespace DAL
     ''' <summary>
     ''' Data access for the SavingsMart database. Each call opens its own connection and runs one

@@ -1,7 +1,6 @@
 ' Stand-in for ADOMD.NET, with the members that LoadSampleData calls. A command is sent with the
 ' connection's catalog to the Analysis Services stand-in named by the connection string's Data
 ' Source, which answers its rows, one a line, the values separated by tabs.
-Imports System.Data.Common
 
 Namespace Microsoft.AnalysisServices.AdomdClient
 

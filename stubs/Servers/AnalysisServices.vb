@@ -2,9 +2,6 @@
 ' holds the mining model "Analyze Shipments" of catalog SavingsMart, a plain stand-in for Microsoft
 ' Decision Trees that predicts the averages of the purchase history per vendor, store and product
 ' type. The ADOMD.NET stand-in sends it prediction queries, the DSO stand-in PROCESS requests.
-Imports System.Collections.Specialized
-Imports System.Web
-Imports MySqlConnector
 
 Module AnalysisServices
     Private Const sCatalog As String = "SavingsMart"

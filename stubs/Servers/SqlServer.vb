@@ -1,7 +1,6 @@
 ' Stand-in for SQL Server. It speaks as much TDS 7.4 as SqlClient needs to call stored procedures,
 ' on 127.0.0.1:1433, and runs each call as CALL on the MariaDB database SavingsMart. It also starts
 ' the Analysis Services stand-in (AnalysisServices.vb).
-Imports MySqlConnector
 
 Module SqlServer
     ' The MariaDB database that both stand-ins read and write
