@@ -22,59 +22,60 @@ Module SqlServer
 
     ''' <summary>
     ''' Answers one client connection: the login, then a stored procedure call per request, until
-    ''' the client closes it.
+    ''' the client closes the connection.
     ''' </summary>
     Private Sub Serve(ByVal oClient As TcpClient)
         Using oStream As NetworkStream = oClient.GetStream()
             Dim iType As Byte
-            Dim bRequest() As Byte = ReadMessage(oStream, iType)
-            While bRequest IsNot Nothing
-                Dim oOut As New BinaryWriter(New MemoryStream)
-                Select Case iType
-                    Case &H12
-                        ' PRELOGIN: version 10.50, encryption not supported
-                        oOut.Write(New Byte() {0, 0, 11, 0, 6, 1, 0, 17, 0, 1, &HFF, 10, 50, 0, 0, 0, 0, 2})
-                    Case &H10
-                        ' LOGIN7: any login is accepted
-                        WriteEnvChange(oOut, 1, BVarChar("SavingsMart"), BVarChar("master"))
-                        WriteEnvChange(oOut, 7, New Byte() {5, 9, 4, &HD0, 0, &H34}, New Byte() {0})
-                        WriteEnvChange(oOut, 4, BVarChar(iPacketSize.ToString()), BVarChar(iPacketSize.ToString()))
-                        Dim bName() As Byte = BVarChar("SavingsMart")
-                        oOut.Write(CByte(&HAD))
-                        oOut.Write(CShort(9 + bName.Length))
-                        oOut.Write(New Byte() {1, &H74, 0, 0, 4})
-                        oOut.Write(bName)
-                        oOut.Write(New Byte() {10, 50, 0, 0})
-                        WriteDone(oOut, &HFD, 0, 0, 0)
-                    Case &H3
-                        RunProcedure(bRequest, oOut)
-                    Case Else
-                        ' Attention: the client cancels, and nothing is running
-                        WriteDone(oOut, &HFD, &H20, 0, 0)
-                End Select
-                WriteMessage(oStream, CType(oOut.BaseStream, MemoryStream).ToArray())
-                bRequest = ReadMessage(oStream, iType)
-            End While
+            Try
+                Dim bRequest() As Byte = ReadMessage(oStream, iType)
+                While bRequest IsNot Nothing
+                    Dim oOut As New BinaryWriter(New MemoryStream)
+                    Select Case iType
+                        Case &H12
+                            ' PRELOGIN: version 10.50, encryption not supported
+                            oOut.Write(New Byte() {0, 0, 11, 0, 6, 1, 0, 17, 0, 1, &HFF, 10, 50, 0, 0, 0, 0, 2})
+                        Case &H10
+                            ' LOGIN7: any login is accepted
+                            WriteEnvChange(oOut, 1, BVarChar("SavingsMart"), BVarChar("master"))
+                            WriteEnvChange(oOut, 7, New Byte() {5, 9, 4, &HD0, 0, &H34}, New Byte() {0})
+                            WriteEnvChange(oOut, 4, BVarChar(iPacketSize.ToString()), BVarChar(iPacketSize.ToString()))
+                            Dim bName() As Byte = BVarChar("SavingsMart")
+                            oOut.Write(CByte(&HAD))
+                            oOut.Write(CShort(9 + bName.Length))
+                            oOut.Write(New Byte() {1, &H74, 0, 0, 4})
+                            oOut.Write(bName)
+                            oOut.Write(New Byte() {10, 50, 0, 0})
+                            WriteDone(oOut, &HFD, 0, 0, 0)
+                        Case &H3
+                            RunProcedure(bRequest, oOut)
+                        Case Else
+                            ' Attention: the client cancels, and nothing is running
+                            WriteDone(oOut, &HFD, &H20, 0, 0)
+                    End Select
+                    WriteMessage(oStream, CType(oOut.BaseStream, MemoryStream).ToArray())
+                    bRequest = ReadMessage(oStream, iType)
+                End While
+            Catch ex As IOException
+                ' the client has gone
+            End Try
         End Using
     End Sub
 
     ''' <summary>
-    ''' Reads one request, which may span several packets. Returns Nothing when the client is gone.
+    ''' Reads one request, which may span several packets. Returns Nothing when the client has
+    ''' closed the connection.
     ''' </summary>
     Private Function ReadMessage(ByVal oStream As Stream, ByRef iType As Byte) As Byte()
         Dim oMessage As New MemoryStream
         Dim bHeader(7) As Byte
-        Try
-            Do
-                If Not ReadFull(oStream, bHeader) Then Return Nothing
-                iType = bHeader(0)
-                Dim bData(CInt(bHeader(2)) * 256 + bHeader(3) - 9) As Byte
-                If Not ReadFull(oStream, bData) Then Return Nothing
-                oMessage.Write(bData, 0, bData.Length)
-            Loop Until (bHeader(1) And 1) = 1
-        Catch ex As IOException
-            Return Nothing
-        End Try
+        Do
+            If Not ReadFull(oStream, bHeader) Then Return Nothing
+            iType = bHeader(0)
+            Dim bData(CInt(bHeader(2)) * 256 + bHeader(3) - 9) As Byte
+            If Not ReadFull(oStream, bData) Then Return Nothing
+            oMessage.Write(bData, 0, bData.Length)
+        Loop Until (bHeader(1) And 1) = 1
         Return oMessage.ToArray()
     End Function
 
@@ -109,7 +110,8 @@ Module SqlServer
 
     ''' <summary>
     ''' Runs the RPC request's stored procedure on MariaDB with its parameter values, in order, and
-    ''' writes each result set, the return status and the end of the call.
+    ''' writes each result set, the return status and the end of the call. An error is sent as an
+    ''' ERROR token with its message.
     ''' </summary>
     Private Sub RunProcedure(ByVal bRequest() As Byte, ByVal oOut As BinaryWriter)
         Dim oIn As New BinaryReader(New MemoryStream(bRequest))
@@ -136,7 +138,7 @@ Module SqlServer
             oOut.Write(CByte(&H79))
             oOut.Write(0)
             WriteDone(oOut, &HFE, 0, 0, 0)
-        Catch ex As MySqlException
+        Catch ex As Exception
             oOut.Write(CByte(&HAA))
             oOut.Write(CShort(14 + ex.Message.Length * 2))
             oOut.Write(50000)
