@@ -1,6 +1,7 @@
 ' Stand-in for DSO (Decision Support Objects), with the members that LoadSampleData calls. Processing
-' a mining model asks the Analysis Services stand-in at http://<server>/xmla/msxisapi.dll to train
-' it again from the current purchase history.
+' a mining model sends PROCESS [model], through the ADOMD.NET stand-in, to the Analysis Services
+' stand-in at http://<server>/xmla/msxisapi.dll, which trains it again from the current purchase
+' history.
 Namespace DSO
 
     Public Enum ProcessTypes
@@ -8,15 +9,15 @@ Namespace DSO
     End Enum
 
     Public Class Server
-        Friend sUrl As String
+        Private sServer As String
 
-        Public Sub Connect(ByVal sServer As String)
-            sUrl = "http://" & sServer & "/xmla/msxisapi.dll"
+        Public Sub Connect(ByVal sName As String)
+            sServer = sName
         End Sub
 
         Public ReadOnly Property MDStores(ByVal sName As String) As MDStore
             Get
-                Return New MDStore(sUrl, sName)
+                Return New MDStore("Data Source=http://" & sServer & "/xmla/msxisapi.dll;Initial Catalog=" & sName)
             End Get
         End Property
 
@@ -25,25 +26,25 @@ Namespace DSO
     End Class
 
     Public Class MDStore
-        Private sUrl, sDatabase As String
+        Private sConn As String
 
-        Friend Sub New(ByVal sServerUrl As String, ByVal sName As String)
-            sUrl = sServerUrl
-            sDatabase = sName
+        Friend Sub New(ByVal sConnection As String)
+            sConn = sConnection
         End Sub
 
         Public ReadOnly Property MiningModels(ByVal sName As String) As MiningModel
             Get
-                Return New MiningModel(sUrl & "?catalog=" & Uri.EscapeDataString(sDatabase) & "&statement=" & Uri.EscapeDataString("PROCESS [" & sName & "]"))
+                Return New MiningModel(sConn, sName)
             End Get
         End Property
     End Class
 
     Public Class MiningModel
-        Private sProcessUrl As String
+        Private sConn, sModel As String
 
-        Friend Sub New(ByVal sUrl As String)
-            sProcessUrl = sUrl
+        Friend Sub New(ByVal sConnection As String, ByVal sName As String)
+            sConn = sConnection
+            sModel = sName
         End Sub
 
         ''' <summary>
@@ -51,13 +52,14 @@ Namespace DSO
         ''' server's message.
         ''' </summary>
         Public Sub Process(ByVal iType As ProcessTypes)
-            Try
-                Using oWeb As New WebClient()
-                    oWeb.DownloadString(sProcessUrl)
-                End Using
-            Catch ex As WebException When ex.Response IsNot Nothing
-                Throw New Exception(New StreamReader(ex.Response.GetResponseStream()).ReadToEnd())
-            End Try
+            Using adoconn As New AdomdConnection
+                adoconn.ConnectionString = sConn
+                adoconn.Open()
+                Dim adocmd As New AdomdCommand
+                adocmd.Connection = adoconn
+                adocmd.CommandText = "PROCESS [" & sModel & "]"
+                adocmd.Execute()
+            End Using
         End Sub
     End Class
 End Namespace
