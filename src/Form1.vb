@@ -21,8 +21,8 @@ Public Class Form1
 
     End Sub
 
-    ' this is your SQL Server/MSDE Connection
-    Private sConn As String = "Data Source=dbhost.example;Initial Catalog=SavingsMart;uid=sa;pwd=;Max Pool Size=400;"
+    ' this is your SQL Server/MSDE Connection, set in App.config
+    Private sConn As String = ConfigurationManager.ConnectionStrings("SavingsMart").ConnectionString
     Private sAS As String = "DBHOST.EXAMPLE"
     Private sASDB As String = "SavingsMart"
     Private sModel As String = "Analyze Shipments"
@@ -100,6 +100,9 @@ Public Class Form1
             Next
         Catch ex As Exception
             MessageBox.Show(ex.Message)
+        Finally
+            If Not dr Is Nothing Then dr.Close()
+            If Not dr1 Is Nothing Then dr1.Close()
         End Try
     End Sub
     Private Sub GeneratePurchases()
@@ -185,7 +188,7 @@ Public Class Form1
                     ' Shipments are written for the date three days back before today's schedule
                     ' is checked and today's purchases are recorded.
                     oParams7(1).Value = dtDate.AddDays(-3)
-                    SqlHelper.ExecuteReader(Me.sConn, CommandType.StoredProcedure, "InsertShipment", oParams7)
+                    SqlHelper.ExecuteNonQuery(Me.sConn, CommandType.StoredProcedure, "InsertShipment", oParams7)
 
 
                     ' Check shipment schedule to see what's arriving next
@@ -333,7 +336,7 @@ Public Class Form1
                 oParams7(1) = New SqlParameter("@Date", SqlDbType.SmallDateTime)
                 oParams7(0).Value = iStoreID
                 oParams7(1).Value = dtDate.AddDays(-3)
-                SqlHelper.ExecuteReader(Me.sConn, CommandType.StoredProcedure, "InsertShipment", oParams7)
+                SqlHelper.ExecuteNonQuery(Me.sConn, CommandType.StoredProcedure, "InsertShipment", oParams7)
 
 
                 ' Check shipment schedule to see what's arriving next
@@ -470,8 +473,8 @@ Public Class Form1
 
             For Each drStoreVendors In dsStores.Tables(0).Rows
                 iVendorID = CType(drStoreVendors(0), Short)
-                sVendors = Convert.ToString(drStoreVendors(1)).Replace("'", "''''")
-                sItemTypes = Convert.ToString(drStoreVendors(2)).Replace("'", "''''")
+                sVendors = Convert.ToString(drStoreVendors(1)).Replace("'", "''")
+                sItemTypes = Convert.ToString(drStoreVendors(2)).Replace("'", "''")
                 ' for every store based on string concatenation
                 For Each drStore In dsStores.Tables(1).Rows
                     iStoreID = CType(drStore(0), Short)
@@ -572,6 +575,7 @@ Public Class Form1
                     iOrderDetailID = CType(SqlHelper.ExecuteScalar(Me.sConn, CommandType.StoredProcedure, "InsertOrderDetail", oParams2), Integer)
                 End While
             End If
+            drVen.Close()
         Next
     End Sub
 

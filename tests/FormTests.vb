@@ -6,9 +6,11 @@ Public Class FormTests
     Private sConn As String = "Server=localhost;User ID=sa;Database=SavingsMart;"
 
     ''' <summary>
-    ''' Each test starts on a database with the reference data only.
+    ''' Each test starts on a database with the reference data only, and with no pooled connection
+    ''' to the SQL Server.
     ''' </summary>
     Public Sub New()
+        SqlConnection.ClearAllPools()
         For Each sTable As String In {"Purchase", "PurchaseDetail", "Orders", "OrderDetail", "Shipment", "ShipmentSchedule"}
             Scalar("TRUNCATE TABLE " & sTable)
         Next
@@ -27,6 +29,14 @@ Public Class FormTests
             Next
             Return oCmd.ExecuteScalar()
         End Using
+    End Function
+
+    ''' <summary>
+    ''' Connections open to the SQL Server on port 1433. The pool keeps those that the calls needed
+    ''' at one time, and no more when each call gives its connection back.
+    ''' </summary>
+    Private Function SqlServerConnections() As Integer
+        Return IPGlobalProperties.GetIPGlobalProperties().GetActiveTcpConnections().Count(Function(oConn) oConn.RemoteEndPoint.Port = 1433 AndAlso oConn.State = TcpState.Established)
     End Function
 
     ''' <summary>
@@ -105,6 +115,7 @@ Public Class FormTests
     <Fact>
     Public Sub GeneratePurchasesRecords181DaysForEachStore()
         Assert.Equal({"Purchases for all 5 stores were generated sucessfully"}, Click("cmdGenerate"))
+        Assert.InRange(SqlServerConnections(), 1, 3)
         Assert.Equal(5L * 181, Scalar("SELECT COUNT(DISTINCT StoreID, DATE(PurchaseDate)) FROM Purchase"))
         Assert.Equal(#6/30/2002#, Scalar("SELECT MAX(PurchaseDate) FROM Purchase"))
         Assert.Equal(#1/1/2002#, Scalar("SELECT MIN(PurchaseDate) FROM Purchase"))
@@ -176,6 +187,7 @@ Public Class FormTests
         ProcessModel()
         Click("cmdApply")
         Assert.Empty(Click("cmdSimulate"))
+        Assert.InRange(SqlServerConnections(), 1, 3)
         Assert.Equal(5L * 183, Scalar("SELECT COUNT(DISTINCT StoreID, DATE(PurchaseDate)) FROM Purchase"))
         Assert.Equal(#7/2/2002#, Scalar("SELECT MAX(PurchaseDate) FROM Purchase"))
         ' January 1 has an order from every schedule as it falls due, and one from each of the 14
