@@ -33,7 +33,8 @@ Public Class FormTests
 
     ''' <summary>
     ''' Connections open to the SQL Server on port 1433. The pool keeps those that the calls needed
-    ''' at one time, and no more when each call gives its connection back.
+    ''' at one time, and no more when each call gives its connection back, but for one that it may
+    ''' open each time its cleanup timer (every two to four minutes) holds the free ones.
     ''' </summary>
     Private Function SqlServerConnections() As Integer
         Return IPGlobalProperties.GetIPGlobalProperties().GetActiveTcpConnections().Count(Function(oConn) oConn.RemoteEndPoint.Port = 1433 AndAlso oConn.State = TcpState.Established)
@@ -187,7 +188,7 @@ Public Class FormTests
         ProcessModel()
         Click("cmdApply")
         Assert.Empty(Click("cmdSimulate"))
-        Assert.InRange(SqlServerConnections(), 1, 3)
+        Assert.InRange(SqlServerConnections(), 1, 5)
         Assert.Equal(5L * 183, Scalar("SELECT COUNT(DISTINCT StoreID, DATE(PurchaseDate)) FROM Purchase"))
         Assert.Equal(#7/2/2002#, Scalar("SELECT MAX(PurchaseDate) FROM Purchase"))
         ' January 1 has an order from every schedule as it falls due, and one from each of the 14
