@@ -1,7 +1,5 @@
-Imports ADODB
 Imports DSO
 Imports Microsoft.AnalysisServices.AdomdClient
-Imports Data = System.Data
 Imports System.Data.SqlClient
 
 Imports LoadSampleData.DAL
@@ -47,7 +45,7 @@ Public Class Form1
         Dim iQty As Short
         Dim iVendorProductID As Integer, iVendorID As Short
         Dim dr, dr1 As SqlDataReader
-        Dim i, j As Short
+        Dim i As Short
         Try
             ' Stores are numbered 1 to 5 here, regardless of the store list that
             ' GetStoresAndVendors returns.
@@ -108,7 +106,6 @@ Public Class Form1
     Private Sub GeneratePurchases()
         ' The year is fixed here. The Processing Year box only affects ApplyShipmentSchedules.
         Dim sYear As String = "2002"
-        Const iLoop As Short = 1
         Try
             For i As Int16 = 1 To 5
 
@@ -159,7 +156,6 @@ Public Class Form1
                 Dim iProductID As Integer
                 Dim dtDate As DateTime
                 Dim ds As DataSet
-                Dim drVen As SqlDataReader
                 Dim iVendorID As Integer
 
                 Dim oParams(2) As SqlParameter
@@ -269,8 +265,6 @@ Public Class Form1
     ''' as the parameterless overload.
     ''' </summary>
     Private Sub GeneratePurchases(ByVal dtDate As DateTime)
-        Dim sYear As String = "2002"
-        Const iLoop As Short = 1
         Try
             For i As Int16 = 1 To 5
 
@@ -316,7 +310,6 @@ Public Class Form1
                 Dim iDeptBatchID As Integer
                 Dim iProductID As Integer
                 Dim ds As DataSet
-                Dim drVen As SqlDataReader
                 Dim iVendorID As Integer
 
                 Dim oParams(2) As SqlParameter
@@ -460,7 +453,7 @@ Public Class Form1
         Dim sMDX As String
         Dim sVendors As String
         Dim sItemTypes As String
-        Dim dsStores, dsStoreVendors As DataSet
+        Dim dsStores As DataSet
         Dim drStoreVendors, drStore As DataRow
         Dim iVendorID As Short
         Dim iStoreID As Short
@@ -592,7 +585,6 @@ Public Class Form1
     ''' closed loop.
     ''' </summary>
     Private Sub cmdApply_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdApply.Click
-        Dim dtDate As DateTime = "01/01/2002"
         PopulateShipmentSchedulesTable(False)
         MessageBox.Show("Application of Shipment Schedules is complete")
     End Sub
