@@ -536,39 +536,39 @@ Public Class Form1
     End Sub
     Private Sub GenerateInitialOrders(ByVal dtDate As DateTime)
 
-        Dim iProductID As Integer, iPurchaseID As Short, iVendorID, iOrderDetailID As Integer
-        Dim drVen As SqlDataReader
-        For iPurchaseID = 1 To 5
+        Dim iProductID As Integer, iStoreID As Short, iOrderID, iOrderDetailID As Integer
+        Dim drProducts As SqlDataReader
+        For iStoreID = 1 To 5
             Dim oParams1(2) As SqlParameter
             oParams1(0) = New SqlParameter("@ID", SqlDbType.Int)
             oParams1(1) = New SqlParameter("@ProdTypeAdj", SqlDbType.VarChar, 50)
             oParams1(2) = New SqlParameter("@VendorAdj", SqlDbType.VarChar, 50)
-            oParams1(0).Value = iPurchaseID
+            oParams1(0).Value = iStoreID
             oParams1(1).Value = ""
             oParams1(2).Value = ""
-            drVen = SqlHelper.ExecuteReader(Me.sConn, CommandType.StoredProcedure, "GetProductIDS", oParams1)
+            drProducts = SqlHelper.ExecuteReader(Me.sConn, CommandType.StoredProcedure, "GetProductIDS", oParams1)
 
             Dim oParams(1) As SqlParameter
             oParams(0) = New SqlParameter("@ID", SqlDbType.Int)
             oParams(1) = New SqlParameter("@Date", SqlDbType.SmallDateTime)
-            oParams(0).Value = iPurchaseID
+            oParams(0).Value = iStoreID
             oParams(1).Value = dtDate.AddDays(-3)
-            iVendorID = CType(SqlHelper.ExecuteScalar(Me.sConn, CommandType.StoredProcedure, "InsertOrder", oParams), Integer)
+            iOrderID = CType(SqlHelper.ExecuteScalar(Me.sConn, CommandType.StoredProcedure, "InsertOrder", oParams), Integer)
 
-            If iVendorID > 0 Then
-                While drVen.Read()
-                    iProductID = CType(drVen.GetValue(0), Integer)
+            If iOrderID > 0 Then
+                While drProducts.Read()
+                    iProductID = CType(drProducts.GetValue(0), Integer)
                     Dim oParams2(2) As SqlParameter
                     oParams2(0) = New SqlParameter("@ID1", SqlDbType.Int)
                     oParams2(1) = New SqlParameter("@ID2", SqlDbType.Int)
                     oParams2(2) = New SqlParameter("@Qty", SqlDbType.Int)
-                    oParams2(0).Value = iVendorID
+                    oParams2(0).Value = iOrderID
                     oParams2(1).Value = iProductID
                     oParams2(2).Value = 200
                     iOrderDetailID = CType(SqlHelper.ExecuteScalar(Me.sConn, CommandType.StoredProcedure, "InsertOrderDetail", oParams2), Integer)
                 End While
             End If
-            drVen.Close()
+            drProducts.Close()
         Next
     End Sub
 
