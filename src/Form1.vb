@@ -110,42 +110,42 @@ Public Class Form1
             For i As Int16 = 1 To 5
 
                 Dim iStoreID As Short
-                Dim iDeptQty, iProdQty, iDaysQty As Short
+                Dim iDeptQty, iProdQty, iUnitQty As Short
                 Dim sProductTypes, sVendors As String
                 iStoreID = i
                 ' Per-store profile. iDeptQty caps purchase batches per day, iProdQty caps lines
-                ' per batch and iDaysQty caps units per line. sProductTypes and sVendors are
+                ' per batch and iUnitQty caps units per line. sProductTypes and sVendors are
                 ' comma-separated lists sent to GetProductIDS, whose table 0 supplies product ids
                 ' and table 1 supplies vendor ids.
                 If i = 1 Then
                     iDeptQty = 80
                     iProdQty = 8
-                    iDaysQty = 5
+                    iUnitQty = 5
                     sProductTypes = "1,2"
                     sVendors = "20,24,27"
                 ElseIf i = 2 Then
                     iDeptQty = 60
                     iProdQty = 10
-                    iDaysQty = 3
+                    iUnitQty = 3
                     sProductTypes = "2,6"
                     sVendors = "13,18"
 
                 ElseIf i = 3 Then
                     iDeptQty = 70
                     iProdQty = 6
-                    iDaysQty = 4
+                    iUnitQty = 4
                     sProductTypes = "2"
                     sVendors = "34"
                 ElseIf i = 4 Then
                     iDeptQty = 90
                     iProdQty = 5
-                    iDaysQty = 2
+                    iUnitQty = 2
                     sProductTypes = ""
                     sVendors = "34,18"
                 ElseIf i = 5 Then
                     iDeptQty = 50
                     iProdQty = 12
-                    iDaysQty = 6
+                    iUnitQty = 6
                     sProductTypes = "6"
                     sVendors = "24,27,34"
 
@@ -225,9 +225,9 @@ Public Class Form1
                             'store type based on specifications
                             Dim iRowCount As Short
                             Dim iTotalProducts As Short
-                            ' Quantity per line is 1 to iDaysQty, e.g. 1 to 5 for store 1.
+                            ' Quantity per line is 1 to iUnitQty, e.g. 1 to 5 for store 1.
                             ' iProdQty bounds the number of lines per batch.
-                            iTotalProducts = CType(((Int((iDaysQty * Rnd()) + 1))), Int16)
+                            iTotalProducts = CType(((Int((iUnitQty * Rnd()) + 1))), Int16)
                             ' Same bound as the vendor pick. An empty product table throws here
                             ' and stops the remaining stores.
                             iRowCount = CType(Int((ds.Tables(0).Rows.Count) * Rnd()), Short) 'group by specific to each vendor based
@@ -269,38 +269,38 @@ Public Class Form1
             For i As Int16 = 1 To 5
 
                 Dim iStoreID As Short
-                Dim iDeptQty, iProdQty, iDaysQty As Short
+                Dim iDeptQty, iProdQty, iUnitQty As Short
                 Dim sProductTypes, sVendors As String
                 iStoreID = i
                 If i = 1 Then
                     iDeptQty = 80
                     iProdQty = 8
-                    iDaysQty = 5
+                    iUnitQty = 5
                     sProductTypes = "1,2"
                     sVendors = "20,24,27"
                 ElseIf i = 2 Then
                     iDeptQty = 60
                     iProdQty = 10
-                    iDaysQty = 3
+                    iUnitQty = 3
                     sProductTypes = "2,6"
                     sVendors = "13,18"
 
                 ElseIf i = 3 Then
                     iDeptQty = 70
                     iProdQty = 6
-                    iDaysQty = 4
+                    iUnitQty = 4
                     sProductTypes = "2"
                     sVendors = "34"
                 ElseIf i = 4 Then
                     iDeptQty = 90
                     iProdQty = 5
-                    iDaysQty = 2
+                    iUnitQty = 2
                     sProductTypes = ""
                     sVendors = "34,18"
                 ElseIf i = 5 Then
                     iDeptQty = 50
                     iProdQty = 12
-                    iDaysQty = 6
+                    iUnitQty = 6
                     sProductTypes = "6"
                     sVendors = "24,27,34"
 
@@ -365,7 +365,7 @@ Public Class Form1
                         'store type based on specifications
                         Dim iRowCount As Short
                         Dim iTotalProducts As Short
-                        iTotalProducts = CType(((Int((iDaysQty * Rnd()) + 1))), Int16)
+                        iTotalProducts = CType(((Int((iUnitQty * Rnd()) + 1))), Int16)
                         iRowCount = CType(Int((ds.Tables(0).Rows.Count) * Rnd()), Short) 'group by specific to each vendor based
                         iProductID = Convert.ToInt32(ds.Tables(0).Rows(iRowCount).Item(0))
                         Dim oParams2(4) As SqlParameter
