@@ -572,7 +572,7 @@ Public Class Form1
         Next
     End Sub
 
-    Private Sub cmdGenerate_Click_1(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdGenerate.Click
+    Private Sub cmdGenerate_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdGenerate.Click
         GeneratePurchases()
     End Sub
 
